@@ -108,8 +108,7 @@ Public Class BExPrecServiceMulti
         'make sure no other services with the same name exist
         Com.Sap.Bi.Et.Precalculation.BExPrecServiceChecker.CheckAndStopServices()
 
-        ' The Servers key must exist, because OpenSubKey returns Nothing otherwise and the loop
-        ' below fails.
+        ' Without a Servers key OpenSubKey returns Nothing, and the service starts no worker.
         Dim lRegKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase & "\Servers")
 
         Dim i As Integer = 0
@@ -128,7 +127,7 @@ Public Class BExPrecServiceMulti
         Dim lBIHost As String
         Dim lBIService As String
 
-        For Each lServer As String In lRegKey.GetSubKeyNames()
+        For Each lServer As String In If(lRegKey Is Nothing, New String() {}, lRegKey.GetSubKeyNames())
             System.Diagnostics.Trace.WriteLine("I,611,Starting Precalcservice " & lServer & "," & lServer)
 
             Dim lServerKey As RegistryKey = lRegKey.OpenSubKey(lServer)
@@ -137,6 +136,7 @@ Public Class BExPrecServiceMulti
             lServerName = CStr(lServerKey.GetValue("PROGID", ""))
             lBIHost = CStr(lServerKey.GetValue("GWHOST", ""))
             lBIService = CStr(lServerKey.GetValue("GWSERVICE", ""))
+            lServerKey.Close()
 
             lArguments(0) = "-a" & lServerName
             lArguments(1) = "-g" & lBIHost
@@ -154,27 +154,30 @@ Public Class BExPrecServiceMulti
             ' Exited is raised only when this is True, and the restart logic depends on it.
             lProc.EnableRaisingEvents = True
             AddHandler lProc.Exited, AddressOf Me.ProcExited
-            ' The key is "-a" plus PROGID, e.g. "-aPRECALC01". Two servers with the same PROGID
-            ' make Add throw, which ends OnStart after that second worker has already started.
-            pProcList.Add(lArguments(0), lProc)
+            ' The key is the registry subkey name, unique per server, so servers may share a PROGID.
+            pProcList.Add(lServer, lProc)
 
         Next lServer
+        lRegKey?.Close()
         System.Diagnostics.Trace.WriteLine("I,613,All Instances initialized. Host started")
     End Sub
 
     Protected Overrides Sub OnStop()
         ' pQuit must be set before the Kill calls, because killing raises Exited and ProcExited
-        ' would otherwise start the workers again.
-        pQuit = True
-        For Each lProc As System.Diagnostics.Process In pProcList.Values
-            Try
-                ' Kill throws if the process has already exited, and the exception is swallowed so
-                ' the remaining workers are still killed.
-                lProc.Kill()
-            Catch ex As Exception
+        ' would otherwise start the workers again. The lock lets a restart under way finish first,
+        ' so that worker is killed too, and ProcExited checks pQuit again under it.
+        SyncLock pProcList
+            pQuit = True
+            For Each lProc As System.Diagnostics.Process In pProcList.Values
+                Try
+                    ' Kill throws if the process has already exited, and the exception is swallowed so
+                    ' the remaining workers are still killed.
+                    lProc.Kill()
+                Catch ex As Exception
 
-            End Try
-        Next
+                End Try
+            Next
+        End SyncLock
     End Sub
 
     Private Sub Initialize_Remoting()
@@ -183,8 +186,13 @@ Public Class BExPrecServiceMulti
             Dim lServiceRegKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase)
             ' Without an IpcPort value the IPC port name becomes "localhost:9090".
             Dim lPort As String = CStr(lServiceRegKey.GetValue("IpcPort", "9090"))
+            lServiceRegKey.Close()
 
-            Dim lChannel As IpcChannel = New IpcChannel("localhost:" + lPort)
+            Dim lProperties As New Hashtable()
+            lProperties("portName") = "localhost:" + lPort
+            ' Only the service's own account, under which its workers run, may connect.
+            lProperties("authorizedGroup") = System.Security.Principal.WindowsIdentity.GetCurrent().Name
+            Dim lChannel As IpcChannel = New IpcChannel(lProperties, Nothing, Nothing)
             ChannelServices.RegisterChannel(lChannel, False)
             Dim lDataStore As ChannelDataStore = CType(lChannel.ChannelData, ChannelDataStore)
 
@@ -209,7 +217,7 @@ Public Class BExPrecServiceMulti
                     ' The same Process object is started again, so the worker reuses the StartInfo
                     ' and arguments from OnStart, and the entry in pProcList still points at the
                     ' instance OnStop will kill.
-                    DirectCast(eObject, System.Diagnostics.Process).Start()
+                    If Not pQuit Then DirectCast(eObject, System.Diagnostics.Process).Start()
                     ' The two-second sleep is inside the lock, so when several workers exit
                     ' together their restarts run one after another, two seconds apart.
                     System.Threading.Thread.Sleep(2000)
@@ -291,6 +299,7 @@ End Class
                 lTargetDesktopFolder = lDefaultDesktopFolderWSOW64
             Else
                 lTargetDesktopFolder = lDefaultDesktopFolder
+                lSystemProfileFolder = "C:\Windows\System32\config\systemprofile"
             End If
 
             ' An existing folder ends the check without any message.
@@ -301,15 +310,15 @@ End Class
                 ' folder and if so create the Desktop folder
                 Dim lDirectoryInfo As New DirectoryInfo(lSystemProfileFolder)
                 Dim lDirectorySecurity As System.Security.AccessControl.DirectorySecurity = lDirectoryInfo.GetAccessControl()
-                'User might have access rules in its group too. So IncludeInherited Flag is made true and is checked against the current user.
-                Dim lAccessRules As System.Security.AccessControl.AuthorizationRuleCollection = lDirectorySecurity.GetAccessRules(True, True, Type.GetType("System.Security.Principal.NTAccount"))
+                'User might have access rules in its group too. So IncludeInherited Flag is made true and the rules are checked against the current user and its groups.
+                Dim lAccessRules As System.Security.AccessControl.AuthorizationRuleCollection = lDirectorySecurity.GetAccessRules(True, True, Type.GetType("System.Security.Principal.SecurityIdentifier"))
                 For Each AccessRule As System.Security.AccessControl.AccessRule In lAccessRules
                     Dim lFileSystemAccessRule As System.Security.AccessControl.FileSystemAccessRule
                     lFileSystemAccessRule = AccessRule
-                    ' Creation happens only for a rule naming the current account exactly and
-                    ' holding all Write bits. Without one, lCreate stays False and the warning is
+                    ' Creation happens only for a rule naming the current account or one of its groups
+                    ' and holding all Write bits. Without one, lCreate stays False and the warning is
                     ' shown.
-                    If (lFileSystemAccessRule.IdentityReference.Value.Equals(System.Security.Principal.WindowsIdentity.GetCurrent().Name) AndAlso ((lFileSystemAccessRule.FileSystemRights And System.Security.AccessControl.FileSystemRights.Write) = System.Security.AccessControl.FileSystemRights.Write)) Then
+                    If ((lFileSystemAccessRule.IdentityReference.Equals(System.Security.Principal.WindowsIdentity.GetCurrent().User) OrElse System.Security.Principal.WindowsIdentity.GetCurrent().Groups.Contains(lFileSystemAccessRule.IdentityReference)) AndAlso ((lFileSystemAccessRule.FileSystemRights And System.Security.AccessControl.FileSystemRights.Write) = System.Security.AccessControl.FileSystemRights.Write)) Then
                         ' Create the subdirectory.
                         Dim di As DirectoryInfo = Directory.CreateDirectory(lTargetDesktopFolder)
                         lCreate = True
