@@ -111,7 +111,6 @@ Public Class BExPrecServiceMulti
         ' Without a Servers key OpenSubKey returns Nothing, and the service starts no worker.
         Dim lRegKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase & "\Servers")
 
-        Dim i As Integer = 0
 
         'Initialize remoting for access to this service
         Initialize_Remoting()
@@ -121,7 +120,7 @@ Public Class BExPrecServiceMulti
 
 
         'Find precalc servers in registry and start child processes accordingly
-        Dim lArguments() As String = CType(Array.CreateInstance(GetType(String), 3), String())
+        Dim lArguments(2) As String
 
         Dim lServerName As String
         Dim lBIHost As String
@@ -194,7 +193,6 @@ Public Class BExPrecServiceMulti
             lProperties("authorizedGroup") = System.Security.Principal.WindowsIdentity.GetCurrent().Name
             Dim lChannel As IpcChannel = New IpcChannel(lProperties, Nothing, Nothing)
             ChannelServices.RegisterChannel(lChannel, False)
-            Dim lDataStore As ChannelDataStore = CType(lChannel.ChannelData, ChannelDataStore)
 
             ' In Singleton mode one RemoteTraceIPC instance serves all clients.
             RemotingConfiguration.RegisterWellKnownServiceType(GetType(RemoteTraceIPC), "RemoteTraceIPC.rem", WellKnownObjectMode.Singleton)
@@ -312,15 +310,13 @@ End Class
                 Dim lDirectorySecurity As System.Security.AccessControl.DirectorySecurity = lDirectoryInfo.GetAccessControl()
                 'User might have access rules in its group too. So IncludeInherited Flag is made true and the rules are checked against the current user and its groups.
                 Dim lAccessRules As System.Security.AccessControl.AuthorizationRuleCollection = lDirectorySecurity.GetAccessRules(True, True, Type.GetType("System.Security.Principal.SecurityIdentifier"))
-                For Each AccessRule As System.Security.AccessControl.AccessRule In lAccessRules
-                    Dim lFileSystemAccessRule As System.Security.AccessControl.FileSystemAccessRule
-                    lFileSystemAccessRule = AccessRule
+                For Each lFileSystemAccessRule As System.Security.AccessControl.FileSystemAccessRule In lAccessRules
                     ' Creation happens only for a rule naming the current account or one of its groups
                     ' and holding all Write bits. Without one, lCreate stays False and the warning is
                     ' shown.
                     If ((lFileSystemAccessRule.IdentityReference.Equals(System.Security.Principal.WindowsIdentity.GetCurrent().User) OrElse System.Security.Principal.WindowsIdentity.GetCurrent().Groups.Contains(lFileSystemAccessRule.IdentityReference)) AndAlso ((lFileSystemAccessRule.FileSystemRights And System.Security.AccessControl.FileSystemRights.Write) = System.Security.AccessControl.FileSystemRights.Write)) Then
                         ' Create the subdirectory.
-                        Dim di As DirectoryInfo = Directory.CreateDirectory(lTargetDesktopFolder)
+                        Directory.CreateDirectory(lTargetDesktopFolder)
                         lCreate = True
                         Exit For
                     End If
