@@ -290,7 +290,7 @@ End Class
         Dim lSystemProfileFolder As String = "C:\Windows\SysWOW64\config\systemprofile"
         Dim lWOW64Folder As String = "C:\Windows\SysWOW64"
 
-        Dim lMessage As String = "One of the following folder could not be created" & Chr(13) & Chr(10) & "64 Bit : C:\Windows\SysWOW64\config\systemprofile\Desktop" & Chr(13) & Chr(10) & "32 Bit : C:\Windows\System32\config\systemprofile\Desktop " & Chr(13) & Chr(10) & "Please create this folder manually(OSS Note 1453559)"
+        Dim lMessage As String = "One of the following folder could not be created" & vbCrLf & "64 Bit : C:\Windows\SysWOW64\config\systemprofile\Desktop" & vbCrLf & "32 Bit : C:\Windows\System32\config\systemprofile\Desktop " & vbCrLf & "Please create this folder manually(OSS Note 1453559)"
         Try
             'Set the path for Target Desktop folder.
             If System.IO.Directory.Exists(lWOW64Folder) Then
