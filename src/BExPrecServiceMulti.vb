@@ -284,7 +284,7 @@ End Class
 
     Private Sub ServiceInstallerMulti_AfterInstall(ByVal sender As System.Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles ServiceInstallerMulti.AfterInstall
         Dim lCreate As Boolean = False
-        Dim lDefaultDesktopFolderWSOW64 As String = "C:\Windows\SysWOW64\config\systemprofile\Desktop"
+        Dim lDefaultDesktopFolderWOW64 As String = "C:\Windows\SysWOW64\config\systemprofile\Desktop"
         Dim lDefaultDesktopFolder As String = "C:\Windows\System32\config\systemprofile\Desktop"
         Dim lTargetDesktopFolder As String
         Dim lSystemProfileFolder As String = "C:\Windows\SysWOW64\config\systemprofile"
@@ -294,7 +294,7 @@ End Class
         Try
             'Set the path for Target Desktop folder.
             If System.IO.Directory.Exists(lWOW64Folder) Then
-                lTargetDesktopFolder = lDefaultDesktopFolderWSOW64
+                lTargetDesktopFolder = lDefaultDesktopFolderWOW64
             Else
                 lTargetDesktopFolder = lDefaultDesktopFolder
                 lSystemProfileFolder = "C:\Windows\System32\config\systemprofile"
