@@ -310,11 +310,12 @@ End Class
                 Dim lDirectorySecurity As System.Security.AccessControl.DirectorySecurity = lDirectoryInfo.GetAccessControl()
                 'User might have access rules in its group too. So IncludeInherited Flag is made true and the rules are checked against the current user and its groups.
                 Dim lAccessRules As System.Security.AccessControl.AuthorizationRuleCollection = lDirectorySecurity.GetAccessRules(True, True, Type.GetType("System.Security.Principal.SecurityIdentifier"))
+                Dim lCurrentIdentity As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
                 For Each lFileSystemAccessRule As System.Security.AccessControl.FileSystemAccessRule In lAccessRules
                     ' Creation happens only for a rule naming the current account or one of its groups
                     ' and holding all Write bits. Without one, lCreate stays False and the warning is
                     ' shown.
-                    If ((lFileSystemAccessRule.IdentityReference.Equals(System.Security.Principal.WindowsIdentity.GetCurrent().User) OrElse System.Security.Principal.WindowsIdentity.GetCurrent().Groups.Contains(lFileSystemAccessRule.IdentityReference)) AndAlso ((lFileSystemAccessRule.FileSystemRights And System.Security.AccessControl.FileSystemRights.Write) = System.Security.AccessControl.FileSystemRights.Write)) Then
+                    If ((lFileSystemAccessRule.IdentityReference.Equals(lCurrentIdentity.User) OrElse lCurrentIdentity.Groups.Contains(lFileSystemAccessRule.IdentityReference)) AndAlso ((lFileSystemAccessRule.FileSystemRights And System.Security.AccessControl.FileSystemRights.Write) = System.Security.AccessControl.FileSystemRights.Write)) Then
                         ' Create the subdirectory.
                         Directory.CreateDirectory(lTargetDesktopFolder)
                         lCreate = True
